@@ -206,13 +206,13 @@ Public Class SupermanV
 
         ' The two vision modes are kept exclusive. Turning one on clears the other.
         If SupermanOn Then
-            If CInt(e.KeyCode) = ThermalVisionKey Then
+            If CInt(e.KeyCode) = NightVisionKey Then
                 NightVision = Not NightVision
                 If ThermalVision Then
                     ThermalVision = Not ThermalVision
                 End If
             End If
-            If CInt(e.KeyCode) = NightVisionKey Then
+            If CInt(e.KeyCode) = ThermalVisionKey Then
                 ThermalVision = Not ThermalVision
                 If NightVision Then
                     NightVision = Not NightVision

@@ -18,6 +18,13 @@ Public Class SupermanVTests
         Next
     End Sub
 
+    ' Starts the script and turns the powers on with the Superman Key.
+    Private Shared Function TurnOn() As SupermanV
+        Dim script = Start()
+        Press(script, Keys.L)
+        Return script
+    End Function
+
     Private Shared Function Character() As Ped
         Return Game.Player.Character
     End Function
@@ -45,5 +52,20 @@ Public Class SupermanVTests
         Character().IsSprinting = True
         script.NextFrame()
         AssertNear(New Vector3(0, 3, -0.5), Character().Force)
+    End Sub
+    <Fact>
+    Public Sub ThermalAndNightVisionKeysToggleTheirOwnModeAndClearTheOther()
+        Dim script = TurnOn()
+        Press(script, Keys.Z)
+        script.NextFrame()
+        Assert.True(Game.ThermalVision)
+        Assert.False(Game.Nightvision)
+        Press(script, Keys.X)
+        script.NextFrame()
+        Assert.True(Game.Nightvision)
+        Assert.False(Game.ThermalVision)
+        Press(script, Keys.X)
+        script.NextFrame()
+        Assert.False(Game.Nightvision)
     End Sub
 End Class
