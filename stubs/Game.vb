@@ -10,7 +10,6 @@ Namespace GTA
         Public Shared Property FPS As Single = 60
         Public Shared Property Nightvision As Boolean
         Public Shared Property ThermalVision As Boolean
-        Public Shared Property IsScreenFadedOut As Boolean
 
         Public Shared ReadOnly Property GameTime As Integer
             Get
@@ -22,12 +21,11 @@ Namespace GTA
             Return KeysHeld.Contains(key)
         End Function
 
+        ' The stand-in draws nothing, so there is no screen to fade.
         Public Shared Sub FadeScreenOut(time As Integer)
-            IsScreenFadedOut = True
         End Sub
 
         Public Shared Sub FadeScreenIn(time As Integer)
-            IsScreenFadedOut = False
         End Sub
     End Class
 

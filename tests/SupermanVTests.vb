@@ -25,6 +25,13 @@ Public Class SupermanVTests
         Return script
     End Function
 
+    ' Space held down: the keyboard repeats its KeyDown.
+    Private Shared Sub HoldSpace(script As SupermanV, repeats As Integer)
+        For i = 1 To repeats
+            script.PressKey(Keys.Space)
+        Next
+    End Sub
+
     Private Shared Function Character() As Ped
         Return Game.Player.Character
     End Function
@@ -130,9 +137,7 @@ Public Class SupermanVTests
     <Fact>
     Public Sub FlightTogglesOnceTheSpaceBuildUpPasses25()
         Dim script = TurnOn()
-        For i = 1 To 3
-            script.PressKey(Keys.Space)
-        Next
+        HoldSpace(script, 3)
         Assert.False(script.FlightOn)
         script.PressKey(Keys.Space)
         Assert.True(script.FlightOn)
@@ -141,9 +146,7 @@ Public Class SupermanVTests
         ' At 50 FPS a step is 5, and 25 is not enough.
         Game.FPS = 50
         script.FlightSpeed = 300
-        For i = 1 To 6
-            script.PressKey(Keys.Space)
-        Next
+        HoldSpace(script, 6)
         Assert.True(script.FlightOn)
         script.PressKey(Keys.Space)
         Assert.False(script.FlightOn)
@@ -154,9 +157,7 @@ Public Class SupermanVTests
     <Fact>
     Public Sub FlightHoversFollowsTheCameraAndTakesTheFlightKeys()
         Dim script = TurnOn()
-        For i = 1 To 4
-            script.PressKey(Keys.Space)
-        Next
+        HoldSpace(script, 4)
         script.ReleaseKey(Keys.Space)
         GameplayCamera.Rotation = New Vector3(0, 0, 90)
         Character().Velocity = New Vector3(1, 1, 1)
