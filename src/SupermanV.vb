@@ -378,7 +378,7 @@ Public Class SupermanV
             Next
 
             For Each foundVehicle In pedClosestVehs
-                If (foundVehicle.Exists AndAlso foundVehicle <> Game.Player.Character.CurrentVehicle) OrElse foundVehicle.Model.IsPlane Then
+                If foundVehicle.Exists AndAlso foundVehicle <> Game.Player.Character.CurrentVehicle Then
                     If foundVehicle.Position.DistanceTo(Game.Player.Character.Position) < 3 Then
                         [Function].Call(Hash.REQUEST_ANIM_DICT, "rcmpaparazzo_4")
                         If e.KeyCode = Keys.E Then
@@ -466,6 +466,7 @@ Public Class SupermanV
                                     Game.Player.Character.CanRagdoll = False
                                     If foundVehicle.Position.DistanceTo(Game.Player.Character.Position) < 15 Then
                                         foundVehicle.FreezePosition = False
+                                        foundVehicle.HasCollision = True
                                         foundVehicle.ApplyForce(VecThrowForce)
                                     Else
                                         foundVehicle.HasCollision = True
@@ -934,7 +935,8 @@ Public Class SupermanV
             If Not Game.IsKeyPressed(Keys.C) Then
                 Game.Player.Character.Rotation = GameplayCamera.Rotation
             Else
-                Game.Player.Character.Rotation = Game.Player.Character.ForwardVector
+                ' Holding C keeps the facing the player has.
+                Game.Player.Character.Rotation = Game.Player.Character.Rotation
             End If
             Game.Player.Character.Velocity = Vector3.Zero
             Game.Player.Character.HasGravity = False

@@ -167,6 +167,11 @@ Public Class SupermanVTests
         AssertNear(New Vector3(0, 0, 90), Character().Rotation)
         AssertNear(New Vector3(-1, 0, 0), Character().Force)
         Assert.Equal("Flight Speed:  1", UI.Subtitle)
+        script.PressKey(Keys.C)
+        GameplayCamera.Rotation = New Vector3(0, 0, 180)
+        script.NextFrame()
+        AssertNear(New Vector3(0, 0, 90), Character().Rotation)
+        script.ReleaseKey(Keys.C)
 
         script.PressKey(Keys.W)
         Assert.Contains("move_clown@generic idle", Character().Animations)
@@ -285,6 +290,14 @@ Public Class SupermanVTests
         Press(script, Keys.T)
         Assert.False(bike.IsAttached)
         AssertNear(New Vector3(0, 100, 0), bike.Force)
+        Assert.True(bike.HasCollision)
+
+        ' The plane the player sits in is never lifted.
+        World.Entities.Remove(bike)
+        Dim plane = World.CreateVehicle(New Model("lazer"), New Vector3(0, 1, 0))
+        Character().CurrentVehicle = plane
+        Press(script, Keys.E)
+        Assert.False(plane.IsAttached)
     End Sub
 
     <Fact>
