@@ -120,7 +120,7 @@ Public Class SupermanV
     End Sub
 
 
-    Public Sub keyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles MyBase.KeyDown
+    Public Sub keyDownHandler(ByVal sender As Object, ByVal e As KeyEventArgs) Handles MyBase.KeyDown
 
         If CInt(e.KeyCode) = SupermanKey AndAlso Not Game.Player.IsDead AndAlso Game.Player.Character.IsAlive Then
             SupermanOn = Not SupermanOn
