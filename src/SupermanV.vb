@@ -382,7 +382,7 @@ Public Class SupermanV
                     If foundVehicle.Position.DistanceTo(Game.Player.Character.Position) < 3 Then
                         [Function].Call(Hash.REQUEST_ANIM_DICT, "rcmpaparazzo_4")
                         If e.KeyCode = Keys.E Then
-                            Dim bone11816 As Bone = Game.Player.Character.GetBoneIndex(0)
+                            Dim bone0 As Bone = Game.Player.Character.GetBoneIndex(0)
                             [Function].Call(Hash.REQUEST_ANIM_DICT, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str")
                             Game.Player.CanControlRagdoll = True
                             Game.Player.Character.CanRagdoll = False
@@ -390,9 +390,9 @@ Public Class SupermanV
                             If foundVehicle.Model.IsBike OrElse foundVehicle.Model.IsBicycle Then
                                 ' Bikes and bicycles sit 1 m above the attach point, other
                                 ' vehicles 1.2 m.
-                                foundVehicle.AttachTo(Game.Player.Character, bone11816, New Vector3(0, 0, 1), Vector3.Zero)
+                                foundVehicle.AttachTo(Game.Player.Character, bone0, New Vector3(0, 0, 1), Vector3.Zero)
                             Else
-                                foundVehicle.AttachTo(Game.Player.Character, bone11816, New Vector3(0, 0, 1.2), Vector3.Zero)
+                                foundVehicle.AttachTo(Game.Player.Character, bone0, New Vector3(0, 0, 1.2), Vector3.Zero)
                             End If
 
                             Wait(100)
@@ -558,8 +558,8 @@ Public Class SupermanV
         Try
             Dim z As Double = CDbl(Rot.Z) * CSng(System.Math.PI / 180)
             Dim x As Double = CDbl(Rot.X) * CSng(System.Math.PI / 180)
-            Dim num As Double = System.Math.Abs(System.Math.Cos(x))
-            Return New Vector3(CType(-System.Math.Sin(z) * num, Single), CType(System.Math.Cos(z) * num, Single), CType(System.Math.Sin(x), Single))
+            Dim cosPitch As Double = System.Math.Abs(System.Math.Cos(x))
+            Return New Vector3(CType(-System.Math.Sin(z) * cosPitch, Single), CType(System.Math.Cos(z) * cosPitch, Single), CType(System.Math.Sin(x), Single))
         Catch
         End Try
     End Function
@@ -597,15 +597,15 @@ Public Class SupermanV
                 Game.Player.Character.CanRagdoll = False
 
 
-                Dim lv As New Vector3
+                Dim sprintForce As New Vector3
                 ' The force is facing times MaximunSprintSpeed horizontally, plus a downward pull
                 ' of 0.5 to keep the ped grounded. With the default 1.5, facing (0,1,0) and up
                 ' (0,0,1), the force is (0,1.5,-0.5).
-                lv.X = CType((Game.Player.Character.ForwardVector.X * SprintSpeed), Single)
-                lv.Y = CType((Game.Player.Character.ForwardVector.Y * SprintSpeed), Single)
-                lv.Z = CType((Game.Player.Character.UpVector.Z * -0.5), Single)
+                sprintForce.X = CType((Game.Player.Character.ForwardVector.X * SprintSpeed), Single)
+                sprintForce.Y = CType((Game.Player.Character.ForwardVector.Y * SprintSpeed), Single)
+                sprintForce.Z = CType((Game.Player.Character.UpVector.Z * -0.5), Single)
 
-                Game.Player.Character.ApplyForce(lv)
+                Game.Player.Character.ApplyForce(sprintForce)
                 [Function].Call(CType(8362644625630176081UL, Hash), 0)
 
                 ' SprintSpeed equals the setting while sprinting, so the shake appears only when
@@ -684,26 +684,26 @@ Public Class SupermanV
                 Dim pos As Vector3 = raycastresults.HitCoords
                 ' Two eye points sit 0.037 m either side of the facial root. Each beam is drawn
                 ' from one of them.
-                Dim ppos As Vector3 = Game.Player.Character.GetBoneCoord(Bone.FACIAL_facialRoot, New Vector3(-0.037, 0, 0))
-                Dim ppos2 As Vector3 = Game.Player.Character.GetBoneCoord(Bone.FACIAL_facialRoot, New Vector3(0.037, 0, 0))
-                Dim dsize_start As New Vector3(0.016, 0.016, 0.016)
+                Dim leftEye As Vector3 = Game.Player.Character.GetBoneCoord(Bone.FACIAL_facialRoot, New Vector3(-0.037, 0, 0))
+                Dim rightEye As Vector3 = Game.Player.Character.GetBoneCoord(Bone.FACIAL_facialRoot, New Vector3(0.037, 0, 0))
+                Dim markerSize As New Vector3(0.016, 0.016, 0.016)
 
                 ' A hit exactly at the origin is treated as no target.
                 If pos <> New Vector3(0, 0, 0) Then
                     ' spread is the right eye's offset from the facial root. The beams end at the
                     ' hit point minus and plus this offset, so they land side by side instead of
                     ' crossing at one point.
-                    Dim spread As Vector3 = ppos2 - Game.Player.Character.GetBoneCoord(Bone.FACIAL_facialRoot)
-                    Dim directional1 As Vector3 = raycastresults.HitCoords - spread
-                    Dim directional2 As Vector3 = raycastresults.HitCoords + spread
+                    Dim spread As Vector3 = rightEye - Game.Player.Character.GetBoneCoord(Bone.FACIAL_facialRoot)
+                    Dim leftBeamEnd As Vector3 = raycastresults.HitCoords - spread
+                    Dim rightBeamEnd As Vector3 = raycastresults.HitCoords + spread
                     ' Within 7 m the impact marker shrinks from 0.016 to 0.009.
                     If World.GetDistance(Game.Player.Character.Position, pos) < 7 Then
-                        dsize_start = New Vector3(0.009, 0.009, 0.009)
+                        markerSize = New Vector3(0.009, 0.009, 0.009)
                     End If
                     Game.Player.Character.Task.LookAt(pos)
-                    [Function].Call(Hash.DRAW_LINE, ppos.X, ppos.Y, ppos.Z, directional1.X, directional1.Y, directional1.Z, CInt(HeatCol.R), CInt(HeatCol.G), CInt(HeatCol.B), 255)
-                    [Function].Call(Hash.DRAW_LINE, ppos2.X, ppos2.Y, ppos2.Z, directional2.X, directional2.Y, directional2.Z, CInt(HeatCol.R), CInt(HeatCol.G), CInt(HeatCol.B), 255)
-                    World.DrawMarker(MarkerType.LostMCLight, pos, New Vector3(0, 0, 0), New Vector3(0, 0, 0), dsize_start, HeatCol)
+                    [Function].Call(Hash.DRAW_LINE, leftEye.X, leftEye.Y, leftEye.Z, leftBeamEnd.X, leftBeamEnd.Y, leftBeamEnd.Z, CInt(HeatCol.R), CInt(HeatCol.G), CInt(HeatCol.B), 255)
+                    [Function].Call(Hash.DRAW_LINE, rightEye.X, rightEye.Y, rightEye.Z, rightBeamEnd.X, rightBeamEnd.Y, rightBeamEnd.Z, CInt(HeatCol.R), CInt(HeatCol.G), CInt(HeatCol.B), 255)
+                    World.DrawMarker(MarkerType.LostMCLight, pos, New Vector3(0, 0, 0), New Vector3(0, 0, 0), markerSize, HeatCol)
 
                     ' Explosions, fire and hit effects fire at most once every expInterval ms
                     ' (10). startexp is reset after each burst and when heat vision is toggled.
@@ -731,12 +731,12 @@ Public Class SupermanV
                                     ' The push is divided by its own length, so a vehicle always
                                     ' gets a force of 0.2 away from the eye, whatever the
                                     ' distance. Anything that is not a vehicle gets 3.5.
-                                    ent.ApplyForce((ent.Position - ppos) * 0.2F / (ent.Position - ppos).Length())
+                                    ent.ApplyForce((ent.Position - leftEye) * 0.2F / (ent.Position - leftEye).Length())
                                 End If
 
                             Else
                                 [Function].Call(Hash._APPLY_PED_DAMAGE_PACK, ent.Handle, "BigHitByVehicle", 75.0F, 1.5F)
-                                ent.ApplyForce((ent.Position - ppos) * 3.5F / (ent.Position - ppos).Length())
+                                ent.ApplyForce((ent.Position - leftEye) * 3.5F / (ent.Position - leftEye).Length())
                             End If
 
                             [Function].Call(CType(17773976481860363231UL, Hash), ent)
@@ -753,7 +753,7 @@ Public Class SupermanV
             If Game.Player.Character.IsInMeleeCombat = True OrElse Game.Player.Character.IsPerformingStealthKill Then
                 Dim Eped As Ped = World.GetClosestPed(Game.Player.Character.Position, 10)
                 Dim Evehicle As GTA.Vehicle = World.GetClosestVehicle(Game.Player.Character.Position, 20)
-                Dim effects() As Prop = World.GetNearbyProps(Game.Player.Character.Position, 3)
+                Dim nearbyProps() As Prop = World.GetNearbyProps(Game.Player.Character.Position, 3)
 
                 For Each foundPed As Ped In pedClosestPeds
                     If foundPed.Exists AndAlso foundPed <> Game.Player.Character AndAlso Not foundPed.IsInVehicle Then
@@ -830,7 +830,7 @@ Public Class SupermanV
                     End If
                 Next
 
-                For Each foundProp As Prop In effects
+                For Each foundProp As Prop In nearbyProps
                     If foundProp.Exists AndAlso Not foundProp.IsAttachedTo(Game.Player.Character) Then
 
                         VecKickForce.X = Game.Player.Character.ForwardVector.X * 100
@@ -1054,9 +1054,9 @@ Public Class SupermanV
         [Function].Call(Hash._DETACH_VEHICLE_WINDSCREEN, ent.Handle)
         ' The direction toward the player is normalized, then divided by its length again, so the
         ' offset has a length of about 3. For example, a player 10 m north gives (0,3,0).
-        Dim vector = Game.Player.Character.Position - ent.Position
-        vector.Normalize()
-        Dim damageOffset As Vector3 = vector * 3.0F / vector.Length()
+        Dim towardPlayer = Game.Player.Character.Position - ent.Position
+        towardPlayer.Normalize()
+        Dim damageOffset As Vector3 = towardPlayer * 3.0F / towardPlayer.Length()
         [Function].Call(Hash.SET_VEHICLE_DAMAGE, ent, damageOffset.X, damageOffset.Y, damageOffset.Z, 50.5F, 2.0F, True)
         Dim engineHealth As Double = [Function].Call(Of Double)(Hash.GET_VEHICLE_ENGINE_HEALTH, ent)
 
