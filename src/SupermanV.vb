@@ -122,7 +122,7 @@ Public Class SupermanV
 
     Public Sub keyDownHandler(ByVal sender As Object, ByVal e As KeyEventArgs) Handles MyBase.KeyDown
 
-        If CInt(e.KeyCode) = SupermanKey AndAlso Not Game.Player.IsDead AndAlso Game.Player.Character.IsAlive Then
+        If e.KeyCode = SupermanKey AndAlso Not Game.Player.IsDead AndAlso Game.Player.Character.IsAlive Then
             SupermanOn = Not SupermanOn
             If SupermanOn Then
                 ' The fade and the 500 ms waits hide the model swap. An exception during the swap
@@ -206,13 +206,13 @@ Public Class SupermanV
 
         ' The two vision modes are kept exclusive. Turning one on clears the other.
         If SupermanOn Then
-            If CInt(e.KeyCode) = NightVisionKey Then
+            If e.KeyCode = NightVisionKey Then
                 NightVision = Not NightVision
                 If ThermalVision Then
                     ThermalVision = Not ThermalVision
                 End If
             End If
-            If CInt(e.KeyCode) = ThermalVisionKey Then
+            If e.KeyCode = ThermalVisionKey Then
                 ThermalVision = Not ThermalVision
                 If NightVision Then
                     NightVision = Not NightVision
@@ -260,7 +260,7 @@ Public Class SupermanV
 
         ' Resetting startexp makes the first burst wait expInterval ms after heat vision is turned
         ' on.
-        If SupermanOn AndAlso CInt(e.KeyCode) = HeatVisionKey Then
+        If SupermanOn AndAlso e.KeyCode = HeatVisionKey Then
             HeatVisionOn = Not HeatVisionOn
             If HeatVisionOn Then
                 ShowSubtitle("Heat Vision On", 2000)
@@ -542,8 +542,7 @@ Public Class SupermanV
             ' The direction is stretched to 5000 m, so the ray only reports hits within that
             ' distance of the camera.
             Dim cam_forward_loc As New GTA.Math.Vector3(RotToDir(NC_Get_Cam_Rotation).X * 5000, RotToDir(NC_Get_Cam_Rotation).Y * 5000, RotToDir(NC_Get_Cam_Rotation).Z * 5000)
-            Dim linetest As RaycastResult = World.Raycast(NC_Get_Cam_Position, NC_Get_Cam_Position + cam_forward_loc, -1)
-            Return linetest
+            Return World.Raycast(NC_Get_Cam_Position, NC_Get_Cam_Position + cam_forward_loc, -1)
         Catch
             Return Nothing
         End Try
@@ -751,8 +750,6 @@ Public Class SupermanV
 
             ' pedClosestPeds comes from the most recent KeyDown (2 m radius), not from this tick.
             If Game.Player.Character.IsInMeleeCombat = True OrElse Game.Player.Character.IsPerformingStealthKill Then
-                Dim Eped As Ped = World.GetClosestPed(Game.Player.Character.Position, 10)
-                Dim Evehicle As GTA.Vehicle = World.GetClosestVehicle(Game.Player.Character.Position, 20)
                 Dim nearbyProps() As Prop = World.GetNearbyProps(Game.Player.Character.Position, 3)
 
                 For Each foundPed As Ped In pedClosestPeds
@@ -961,8 +958,7 @@ Public Class SupermanV
         ' Forward push equals FlightSpeed along the facing. The facing follows the camera unless C
         ' is held.
         If FlightOn Then
-            Dim m_Vad As Vector3 = Game.Player.Character.ForwardVector
-            Game.Player.Character.ApplyForce(m_Vad * CSng(FlightSpeed))
+            Game.Player.Character.ApplyForce(Game.Player.Character.ForwardVector * CSng(FlightSpeed))
 
             ' Keys are checked in a fixed order: W, A, D, Shift, Ctrl, S, then decay. Only the
             ' first one held in that order acts each tick.

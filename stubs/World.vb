@@ -61,14 +61,6 @@ Namespace GTA
             Return Nearby(Of Prop)(position, radius)
         End Function
 
-        Public Shared Function GetClosestPed(position As Vector3, radius As Single) As Ped
-            Return Nearby(Of Ped)(position, radius).FirstOrDefault()
-        End Function
-
-        Public Shared Function GetClosestVehicle(position As Vector3, radius As Single) As Vehicle
-            Return Nearby(Of Vehicle)(position, radius).FirstOrDefault()
-        End Function
-
         Public Shared Function GetDistance(origin As Vector3, destination As Vector3) As Single
             Return origin.DistanceTo(destination)
         End Function
